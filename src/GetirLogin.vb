@@ -39,7 +39,7 @@ Public Class GetirLogin
             IsError = String.Empty
             If Not GetirLoginModel.GetInstance.Tanimli Then
                 IsError = "App.config te getir bilgileri tanimsiz"
-                GetirLog.GetInstance.Log(IsError, "GetirLogin")
+                LogFile.GetInstance.Log(IsError, "GetirLogin")
                 Login = Nothing
                 Exit Function
             End If
@@ -65,18 +65,18 @@ Public Class GetirLogin
                     ' GetirMenu stop before using it.
                     If IsNothing(Login) OrElse Login.token.IsEmpty() Then
                         IsError = "App.config ten getir bilgilerini kotrol ediniz"
-                        GetirLog.GetInstance.Log(IsError, "GetirLogin")
+                        LogFile.GetInstance.Log(IsError, "GetirLogin")
                     End If
                 Else
                     ' IsError stays empty on this path, so callers detect the failure through
                     ' Login being Nothing.
-                    GetirLog.GetInstance.Log("Getir Login : " & If(s.NotEmpty(), s, ""), "")
+                    LogFile.GetInstance.Log("Getir Login : " & If(s.NotEmpty(), s, ""), "")
                 End If
             End Using
         Catch ex As Exception
             IsError = ex.Message
             Login = Nothing
-            GetirLog.GetInstance.Log(ex.Message, "Getir Login : " & If(s.NotEmpty(), s, ""))
+            LogFile.GetInstance.Log(ex.Message, "Getir Login : " & If(s.NotEmpty(), s, ""))
         End Try
     End Function
 End Class

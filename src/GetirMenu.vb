@@ -32,23 +32,23 @@ Public Class GetirMenu
                             Else
                                 ' A non-OK status only logs the body and then falls through to the
                                 ' final Return Nothing.
-                                GetirLog.GetInstance.Log("Getir Login : " & If(Not IsNothing(s), s, ""), "")
+                                LogFile.GetInstance.Log("Getir Login : " & If(Not IsNothing(s), s, ""), "")
                             End If
                         End Using
                     Else
-                        GetirLog.GetInstance.Log("IS Null GetirLogin.GetInstance.Login.token", "")
+                        LogFile.GetInstance.Log("IS Null GetirLogin.GetInstance.Login.token", "")
                         Return Nothing
                     End If
                 Else
-                    GetirLog.GetInstance.Log("IS Null GetirLogin.GetInstance.Login", "")
+                    LogFile.GetInstance.Log("IS Null GetirLogin.GetInstance.Login", "")
                     Return Nothing
                 End If
             Else
-                GetirLog.GetInstance.Log(GetirLogin.GetInstance.IsError, "")
+                LogFile.GetInstance.Log(GetirLogin.GetInstance.IsError, "")
                 Return Nothing
             End If
         Catch ex As Exception
-            GetirLog.GetInstance.Log(ex.Message, "GetirMenu : " & If(Not IsNothing(s), s, ""))
+            LogFile.GetInstance.Log(ex.Message, "GetirMenu : " & If(Not IsNothing(s), s, ""))
             Return Nothing
         End Try
         Return Nothing

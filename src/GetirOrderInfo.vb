@@ -142,13 +142,13 @@ Public Class GetirOrderInfo
         ' Without a delivery address the result is an empty string, not Nothing.
         If Not IsNothing(Me.client.deliveryAddress) Then
             Dim addres As String = Me.client.deliveryAddress.address
-            If Me.client.deliveryAddress.aptNo.ToString.NotEmpty() Then
+            If Me.client.deliveryAddress.aptNo.NotEmpty() Then
                 addres += " No :" + Me.client.deliveryAddress.aptNo
             End If
-            If Me.client.deliveryAddress.floor.ToString.NotEmpty() Then
+            If Me.client.deliveryAddress.floor.NotEmpty() Then
                 addres += " Kat :" + Me.client.deliveryAddress.floor
             End If
-            If Me.client.deliveryAddress.doorNo.ToString.NotEmpty() Then
+            If Me.client.deliveryAddress.doorNo.NotEmpty() Then
                 addres += " Daire :" + Me.client.deliveryAddress.doorNo
             End If
             If Me.client.deliveryAddress.description.NotEmpty() Then

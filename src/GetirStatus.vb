@@ -181,7 +181,7 @@ Public Class GetirStatus
                             stringResult = Await response.Content.ReadAsStringAsync()
 
                             If response.StatusCode <> Net.HttpStatusCode.OK Then
-                                GetirLog.GetInstance.Log("Getir Status : " & If(Not IsNothing(stringResult), stringResult, ""), "")
+                                LogFile.GetInstance.Log("Getir Status : " & If(Not IsNothing(stringResult), stringResult, ""), "")
                                 Return False
                             Else
                                 Return True
@@ -190,17 +190,17 @@ Public Class GetirStatus
                         End Using
 
                     Else
-                        GetirLog.GetInstance.Log("IS Null GetirLogin.GetInstance.Login.token", "")
+                        LogFile.GetInstance.Log("IS Null GetirLogin.GetInstance.Login.token", "")
                         Return False
                     End If
 
                 Else
-                    GetirLog.GetInstance.Log("IS Null GetirLogin.GetInstance.Login", "")
+                    LogFile.GetInstance.Log("IS Null GetirLogin.GetInstance.Login", "")
                     Return False
                 End If
 
             Else
-                GetirLog.GetInstance.Log(GetirLogin.GetInstance.IsError, "")
+                LogFile.GetInstance.Log(GetirLogin.GetInstance.IsError, "")
                 Return False
             End If
 
@@ -208,7 +208,7 @@ Public Class GetirStatus
         Catch ex As Exception
             ' stringResult is still Nothing if the exception came before the reply was read, so
             ' the If keeps the log text defined.
-            GetirLog.GetInstance.Log(ex.Message, "Getir Status : " & If(Not IsNothing(stringResult), stringResult, ""))
+            LogFile.GetInstance.Log(ex.Message, "Getir Status : " & If(Not IsNothing(stringResult), stringResult, ""))
             Return False
         End Try
 
@@ -243,29 +243,29 @@ Public Class GetirStatus
                             If response.StatusCode <> Net.HttpStatusCode.OK Then
                                 ' The reply body is read only when the status is not 200.
                                 stringResult = Await response.Content.ReadAsStringAsync()
-                                GetirLog.GetInstance.Log("Getir Status : " & If(Not IsNothing(stringResult), stringResult, ""), "")
+                                LogFile.GetInstance.Log("Getir Status : " & If(Not IsNothing(stringResult), stringResult, ""), "")
                             End If
 
                         End Using
 
                     Else
-                        GetirLog.GetInstance.Log("IS Null GetirLogin.GetInstance.Login.token", "")
+                        LogFile.GetInstance.Log("IS Null GetirLogin.GetInstance.Login.token", "")
                         Return False
                     End If
 
                 Else
-                    GetirLog.GetInstance.Log("IS Null GetirLogin.GetInstance.Login", "")
+                    LogFile.GetInstance.Log("IS Null GetirLogin.GetInstance.Login", "")
                     Return False
                 End If
 
             Else
-                GetirLog.GetInstance.Log(GetirLogin.GetInstance.IsError, "")
+                LogFile.GetInstance.Log(GetirLogin.GetInstance.IsError, "")
                 Return False
             End If
 
             Return True
         Catch ex As Exception
-            GetirLog.GetInstance.Log(ex.Message, "Getir Status : " & If(Not IsNothing(stringResult), stringResult, ""))
+            LogFile.GetInstance.Log(ex.Message, "Getir Status : " & If(Not IsNothing(stringResult), stringResult, ""))
             Return False
         End Try
 
@@ -302,30 +302,30 @@ Public Class GetirStatus
                             If response.StatusCode = Net.HttpStatusCode.OK Then
                                 Return JsonConvert.DeserializeObject(Of List(Of CancelOption))(stringResult)
                             Else
-                                GetirLog.GetInstance.Log("Getir Login : " & If(Not IsNothing(stringResult), stringResult, ""), "")
+                                LogFile.GetInstance.Log("Getir Login : " & If(Not IsNothing(stringResult), stringResult, ""), "")
                             End If
 
                         End Using
 
                     Else
-                        GetirLog.GetInstance.Log("IS Null GetirLogin.GetInstance.Login.token", "")
+                        LogFile.GetInstance.Log("IS Null GetirLogin.GetInstance.Login.token", "")
                         Return Nothing
                     End If
 
                 Else
-                    GetirLog.GetInstance.Log("IS Null GetirLogin.GetInstance.Login", "")
+                    LogFile.GetInstance.Log("IS Null GetirLogin.GetInstance.Login", "")
                     Return Nothing
                 End If
 
             Else
-                GetirLog.GetInstance.Log(GetirLogin.GetInstance.IsError, "")
+                LogFile.GetInstance.Log(GetirLogin.GetInstance.IsError, "")
                 Return Nothing
             End If
 
 
             Return Nothing
         Catch ex As Exception
-            GetirLog.GetInstance.Log(ex.Message, "OrdersGetir : " & If(Not IsNothing(stringResult), stringResult, ""))
+            LogFile.GetInstance.Log(ex.Message, "OrdersGetir : " & If(Not IsNothing(stringResult), stringResult, ""))
             Return Nothing
         End Try
     End Function
@@ -357,30 +357,30 @@ Public Class GetirStatus
                             If response.StatusCode = Net.HttpStatusCode.OK Then
                                 Return JsonConvert.DeserializeObject(Of Restorant)(stringResult)
                             Else
-                                GetirLog.GetInstance.Log("Getir Login : " & If(Not IsNothing(stringResult), stringResult, ""), "")
+                                LogFile.GetInstance.Log("Getir Login : " & If(Not IsNothing(stringResult), stringResult, ""), "")
                             End If
 
                         End Using
 
                     Else
-                        GetirLog.GetInstance.Log("IS Null GetirLogin.GetInstance.Login.token", "")
+                        LogFile.GetInstance.Log("IS Null GetirLogin.GetInstance.Login.token", "")
                         Return Nothing
                     End If
 
                 Else
-                    GetirLog.GetInstance.Log("IS Null GetirLogin.GetInstance.Login", "")
+                    LogFile.GetInstance.Log("IS Null GetirLogin.GetInstance.Login", "")
                     Return Nothing
                 End If
 
             Else
-                GetirLog.GetInstance.Log(GetirLogin.GetInstance.IsError, "")
+                LogFile.GetInstance.Log(GetirLogin.GetInstance.IsError, "")
                 Return Nothing
             End If
 
 
             Return Nothing
         Catch ex As Exception
-            GetirLog.GetInstance.Log(ex.Message, "GetRestorant : " & If(Not IsNothing(stringResult), stringResult, ""))
+            LogFile.GetInstance.Log(ex.Message, "GetRestorant : " & If(Not IsNothing(stringResult), stringResult, ""))
             Return Nothing
         End Try
     End Function

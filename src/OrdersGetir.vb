@@ -27,14 +27,14 @@ Public Class OrdersGetir
 
             If Not GetirLogin.GetInstance.IsError.IsEmpty Then
 
-                GetirLog.GetInstance.Log(GetirLogin.GetInstance.IsError)
+                LogFile.GetInstance.Log(GetirLogin.GetInstance.IsError)
                 Return False
 
             Else
 
                 If IsNothing(GetirLogin.GetInstance.Login) Then
 
-                    GetirLog.GetInstance.Log("IS Null GetirLogin.GetInstance.Login")
+                    LogFile.GetInstance.Log("IS Null GetirLogin.GetInstance.Login")
                     Return False
 
                 Else
@@ -61,13 +61,13 @@ Public Class OrdersGetir
                                 Siparisler = JsonConvert.DeserializeObject(Of List(Of GetirOrderInfo))(data)
 
                             Else
-                                GetirLog.GetInstance.Log("Getir Login : " & If(IsNothing(data), "", data))
+                                LogFile.GetInstance.Log("Getir Login : " & If(IsNothing(data), "", data))
                             End If
 
                         End Using
 
                     Else
-                        GetirLog.GetInstance.Log("IS Null GetirLogin.GetInstance.Login.token")
+                        LogFile.GetInstance.Log("IS Null GetirLogin.GetInstance.Login.token")
                         Return False
                     End If
 
@@ -78,7 +78,7 @@ Public Class OrdersGetir
         Catch ex As Exception
             ' data is still Nothing if the failure came before the response was read, hence the
             ' guard.
-            GetirLog.GetInstance.Log(ex.Message, "OrdersGetir : " & If(IsNothing(data), "", data))
+            LogFile.GetInstance.Log(ex.Message, "OrdersGetir : " & If(IsNothing(data), "", data))
 
             Return False
         End Try

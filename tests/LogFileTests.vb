@@ -1,0 +1,26 @@
+Imports System.IO
+Imports Xunit
+
+Public Class LogFileTests
+
+    Private Shared Function LogText() As String
+        Dim yol = Path.Combine(AppContext.BaseDirectory, "Log", "E" & Date.Now.ToString("yyyyMMdd") & ".txt")
+        Return File.ReadAllText(yol)
+    End Function
+
+    <Fact>
+    Public Sub StringAndNestedExceptionLandInTheDayFile()
+        Dim ic = New Exception("en ic hata")
+        Dim ex = New Exception("dis hata", New Exception("orta hata", ic))
+
+        Assert.False(LogFile.GetInstance.Log("metin hatasi", "LogFileTests"))
+        Assert.False(LogFile.GetInstance.Log(ex, "LogFileTests.ex"))
+
+        Dim metin = LogText()
+        Assert.Contains("Message: metin hatasi", metin)
+        Assert.Contains("Message: dis hata" & vbCrLf & "InnerException: orta hata" & vbCrLf & "InnerException.InnerException: en ic hata", metin)
+        Assert.Contains("Yer   : LogFileTests.ex", metin)
+        Assert.Contains("================================================", metin)
+    End Sub
+
+End Class
