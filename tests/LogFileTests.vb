@@ -1,12 +1,6 @@
-Imports System.IO
 Imports Xunit
 
 Public Class LogFileTests
-
-    Private Shared Function LogText() As String
-        Dim yol = Path.Combine(AppContext.BaseDirectory, "Log", "E" & Date.Now.ToString("yyyyMMdd") & ".txt")
-        Return File.ReadAllText(yol)
-    End Function
 
     <Fact>
     Public Sub StringAndNestedExceptionLandInTheDayFile()
