@@ -15,7 +15,7 @@ Module Program
         Dim sql = New TdsServer(sqlPort, Path.Combine(root, "src", "Sql", "POS_GECICI.sql"), Path.Combine(data, "pos.sql"))
         Dim logPath = Path.Combine(outDir, "requests.log")
         File.WriteAllText(logPath, "")
-        Dim proxy = New HttpsProxy(proxyPort, logPath, New Burdanbi(Path.Combine(data, "burdanbi.json")))
+        Dim proxy = New HttpsProxy(proxyPort, logPath, New Getir(Path.Combine(data, "getir.json")), New Burdanbi(Path.Combine(data, "burdanbi.json")))
         File.WriteAllText(Path.Combine(outDir, "ca.pem"), proxy.CaPem)
         sql.Start()
         proxy.Start()
