@@ -142,7 +142,11 @@ Public Class HttpsProxy
             Return New StubResponse(404, "{""message"":""Bilinmeyen sunucu " & request.Host & """}")
         End If
         SyncLock replacement
-            Return replacement.Handle(request)
+            Try
+                Return replacement.Handle(request)
+            Catch ex As Newtonsoft.Json.JsonException
+                Return New StubResponse(400, "{""message"":""Gecersiz govde""}", "gecersiz govde")
+            End Try
         End SyncLock
     End Function
 
