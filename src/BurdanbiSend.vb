@@ -5,13 +5,12 @@ Imports System.Net.Http
 Public Class BurdanbiSend
 
     ''' <summary>
-    ''' Builds the URL from BiLogin.GetInstance.Login before Executex awaits Init, so Login must
-    ''' already be set when this runs; a Nothing Login makes this line throw, and nothing in this
-    ''' method catches it.
+    ''' Hands the path to Executex, which puts the API host of BiLogin.GetInstance.Login before it
+    ''' after awaiting Init, so this can run before the first sign-in.
     ''' </summary>
     Public Shared Async Function SendProduct(body As List(Of BurdanbiUrun)) As Task(Of ResultBurdanbi)
 
-        Dim api As String = "https://" & BiLogin.GetInstance.Login.api & "/api/satis/urunkart"
+        Dim api As String = "/api/satis/urunkart"
         ' A Nothing or zero-item list returns a failed result carrying this text, and no request
         ' is sent.
         If IsNothing(body) OrElse body.Count = 0 Then
@@ -40,7 +39,7 @@ Public Class BurdanbiSend
     ''' </summary>
     Public Shared Async Function SendStock(body As List(Of BurdanbiStokMiktar)) As Task(Of ResultBurdanbi)
 
-        Dim api As String = "https://" & BiLogin.GetInstance.Login.api & "/api/satis/rafmiktar"
+        Dim api As String = "/api/satis/rafmiktar"
         If IsNothing(body) OrElse body.Count = 0 Then
             Return New ResultBurdanbi("Liste Bos SendStock")
         End If
@@ -60,8 +59,8 @@ Public Class BurdanbiSend
 
     ''' <summary>
     ''' Shared by both send methods. It awaits Init, passes three gates that each return a failed
-    ''' result, then posts. Any exception becomes a failed result, so callers only need to check
-    ''' Status.
+    ''' result, then posts to the path url on the signed-in API host. Any exception becomes a failed
+    ''' result, so callers only need to check Status.
     ''' </summary>
     Private Shared Async Function Executex(url As String, jsonText As String) As Task(Of ResultBurdanbi)
         Dim resultmsg As String
@@ -82,6 +81,7 @@ Public Class BurdanbiSend
             If Not NotEmpty(BiLogin.GetInstance.Login.token) Then
                 Return New ResultBurdanbi("IS Null BiLogin.GetInstance.Login.token")
             End If
+            url = "https://" & BiLogin.GetInstance.Login.api & url
 
             Dim response As HttpResponseMessage
             Dim content As HttpContent

@@ -65,7 +65,8 @@ Public Class BurdanbiTests
 
     <Fact>
     Public Async Function ProductCards() As Task
-        Await BiLogin.GetInstance.Init()
+        ' As before the program's first sign-in.
+        BiLogin.GetInstance.Login = Nothing
         Dim sonuc = Await BurdanbiSend.SendProduct(New List(Of BurdanbiUrun) From {
             New BurdanbiUrun With {.Barkod = "8690000000042", .Adi = "Kunefe", .Fiyati = 120D, .Kdv = 10D},
             New BurdanbiUrun With {.Barkod = "8690000000011", .Adi = "Ayran 300 ml", .Fiyati = 17.5D}})
@@ -83,7 +84,7 @@ Public Class BurdanbiTests
 
     <Fact>
     Public Async Function ShelfStock() As Task
-        Await BiLogin.GetInstance.Init()
+        BiLogin.GetInstance.Login = Nothing
         Dim sonuc = Await BurdanbiSend.SendStock(New List(Of BurdanbiStokMiktar) From {
             New BurdanbiStokMiktar With {.Barkod = "8690000000028", .Miktar = 12}})
         Assert.True(sonuc.Status, sonuc.ErrorMessage)
