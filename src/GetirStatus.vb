@@ -106,9 +106,8 @@ Public Class GetirStatus
         ' The id stays in the list for the whole wait. Remove drops one occurrence, so an id added
         ' twice stays listed until both calls finish.
         IslemBekleyenSiparisler.Add(orderId)
-        ' No Await comes before this line, so the caller's thread is held for the full 61 seconds
-        ' (61000 ms).
-        Thread.Sleep(61000)
+        ' The 61 seconds (61000 ms) are awaited, so the caller's thread is not held.
+        Await Task.Delay(61000)
         Await Execute(BaseUrl & orderId & "/prepare")
         IslemBekleyenSiparisler.Remove(orderId)
     End Sub
@@ -215,8 +214,8 @@ Public Class GetirStatus
     End Function
 
     ''' <summary>
-    ''' Sends a PUT with an empty body. A non-200 reply is logged, but the function still reaches
-    ''' Return True. False comes only from a login error, a missing login or token, or an exception.
+    ''' Sends a PUT with an empty body. Returns True only when the PUT gets 200. A non-200 reply, a
+    ''' login error, a missing login or token, or an exception is logged and returns False.
     ''' </summary>
     Public Async Function ExecuteOpenClose(ByVal url As String) As Task(Of Boolean)
         Dim stringResult As String
@@ -244,6 +243,7 @@ Public Class GetirStatus
                                 ' The reply body is read only when the status is not 200.
                                 stringResult = Await response.Content.ReadAsStringAsync()
                                 LogFile.GetInstance.Log("Getir Status : " & If(Not IsNothing(stringResult), stringResult, ""), "")
+                                Return False
                             End If
 
                         End Using

@@ -57,17 +57,14 @@ Public Class GetirTests
         GetirStatus.GetInstance.SetStatusHazilaniyor("g-1002")
         Assert.DoesNotContain("g-1002", GetirStatus.GetInstance.IslemBekleyenSiparisler)
 
-        Dim calisan = Task.Run(Sub() GetirStatus.GetInstance.SetStatusHazilaniyor("g-1003"))
-        Dim bitis = Date.Now.AddSeconds(10)
-        While Not GetirStatus.GetInstance.IslemBekleyenSiparisler.Contains("g-1003") AndAlso Date.Now < bitis
-            Await Task.Delay(50)
-        End While
+        Dim basla = Date.Now
+        GetirStatus.GetInstance.SetStatusHazilaniyor("g-1003")
+        Assert.True(Date.Now < basla.AddSeconds(5), "SetStatusHazilaniyor held the caller's thread")
         Assert.Contains("g-1003", GetirStatus.GetInstance.IslemBekleyenSiparisler)
         Await Task.Delay(55000)
         Assert.Null(Await LogLine("/food-orders/g-1003/prepare", 0))
 
         Assert.NotNull(Await LogLine("siparis g-1003 durum=550", 20))
-        Await calisan
         Assert.Null(Await LogLine("/food-orders/g-1002/prepare", 0))
     End Function
 
@@ -92,6 +89,11 @@ Public Class GetirTests
     <Fact>
     Public Async Function RestaurantCloseAndOpen() As Task
         Assert.True(Await GetirStatus.GetInstance.SetStatusRestoranClose())
+        Assert.Equal(200, (Await GetirStatus.GetInstance.GetRestorant()).status)
+        Dim token = GetirLogin.GetInstance.Login.token
+        GetirLogin.GetInstance.Login.token = "suresi-dolmus"
+        Assert.False(Await GetirStatus.GetInstance.SetStatusRestoranOpen())
+        GetirLogin.GetInstance.Login.token = token
         Assert.Equal(200, (Await GetirStatus.GetInstance.GetRestorant()).status)
         Assert.True(Await GetirStatus.GetInstance.SetStatusRestoranOpen())
         Dim restoran = Await GetirStatus.GetInstance.GetRestorant()
