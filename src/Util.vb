@@ -50,12 +50,12 @@ Module Sabitler
 
 
     ''' <summary>
-    ''' Needs exactly 11 numeric characters. Digits 10 and 11 must equal check digits computed from
+    ''' Needs exactly 11 digits (0-9). Digits 10 and 11 must equal check digits computed from
     ''' the first nine.
     ''' </summary>
     Friend Function Tcn(tc As String) As Boolean
 
-        If Not IsNumeric(tc) Or Not tc.Length = 11 Then
+        If Not tc.All(AddressOf Char.IsAsciiDigit) Or Not tc.Length = 11 Then
             Return False
 
         Else
@@ -92,11 +92,11 @@ Module Sabitler
     End Function
 
     ''' <summary>
-    ''' Needs exactly 10 numeric characters; the tenth is the check digit.
+    ''' Needs exactly 10 digits (0-9); the tenth is the check digit.
     ''' </summary>
     Friend Function Vkn(vn As String) As Boolean
 
-        If Not IsNumeric(vn) Or Not vn.Length = 10 Then
+        If Not vn.All(AddressOf Char.IsAsciiDigit) Or Not vn.Length = 10 Then
             Return False
 
         Else
