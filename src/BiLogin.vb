@@ -10,6 +10,7 @@ Imports Newtonsoft.Json
 Public Class BiLogin
     Private Shared _instance As BiLogin
     Private Shared ReadOnly Lock As New Object()
+    Private Shared ReadOnly InitLock As New Threading.SemaphoreSlim(1, 1)
     Public Login As LoginResult
     Public IsError As String
     Private Sub New()
@@ -32,6 +33,9 @@ Public Class BiLogin
     ''' </summary>
     Public Async Function Init() As Task
         Dim s = String.Empty
+        ' One Init at a time, so a second caller waits for the sign-in under way instead of
+        ' clearing Login and signing in again.
+        Await InitLock.WaitAsync()
         Try
             IsError = String.Empty
             If Not LoginModel.GetInstance.Tanimli Then
@@ -66,6 +70,8 @@ Public Class BiLogin
             IsError = ex.Message
             Login = Nothing
             LogFile.GetInstance.Log(ex.Message, "Burdanbi Login : " & If(s.NotEmpty(), s, ""))
+        Finally
+            InitLock.Release()
         End Try
     End Function
 End Class

@@ -9,6 +9,7 @@ Imports Newtonsoft.Json
 Public Class GetirLogin
     Private Shared _instance As GetirLogin
     Private Shared ReadOnly Lock As New Object()
+    Private Shared ReadOnly InitLock As New Threading.SemaphoreSlim(1, 1)
     Public Login As GetirLoginResult
     Public IsError As String
     Private Sub New()
@@ -35,6 +36,9 @@ Public Class GetirLogin
     ''' </summary>
     Public Async Function Init() As Task
         Dim s = String.Empty
+        ' One Init at a time, so a second caller waits for the sign-in under way instead of
+        ' clearing Login and signing in again.
+        Await InitLock.WaitAsync()
         Try
             IsError = String.Empty
             If Not GetirLoginModel.GetInstance.Tanimli Then
@@ -77,6 +81,8 @@ Public Class GetirLogin
             IsError = ex.Message
             Login = Nothing
             LogFile.GetInstance.Log(ex.Message, "Getir Login : " & If(s.NotEmpty(), s, ""))
+        Finally
+            InitLock.Release()
         End Try
     End Function
 End Class
