@@ -26,7 +26,7 @@ Public Class LogFile
     End Sub
 
     ''' <summary>
-    ''' One block per SqlError, with no separator between blocks. Always returns False, so callers
+    ''' One block per SqlError, each ending in a line break. Always returns False, so callers
     ''' can pass it through as a failed result.
     ''' </summary>
     Public Function Log(ex As SqlClient.SqlException, Optional nerden As String = "") As Boolean
@@ -43,7 +43,7 @@ Public Class LogFile
                     msg.Append("Message: " & .Message & vbNewLine & _
                                "LineNumber : " & CStr(.LineNumber) & vbNewLine & _
                                "Source     : " & .Source & vbNewLine & _
-                               "Procedure  : " & .Procedure)
+                               "Procedure  : " & .Procedure & vbNewLine)
                 End With
             Next i
         End With
