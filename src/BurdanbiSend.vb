@@ -5,7 +5,7 @@ Imports System.Net.Http
 Public Class BurdanbiSend
 
     ''' <summary>
-    ''' Hands the path to Executex, which puts the API host of BiLogin.GetInstance.Login before it
+    ''' Hands the path to Execute, which puts the API host of BiLogin.GetInstance.Login before it
     ''' after awaiting Init, so this can run before the first sign-in.
     ''' </summary>
     Public Shared Async Function SendProduct(body As List(Of BurdanbiUrun)) As Task(Of ResultBurdanbi)
@@ -25,11 +25,7 @@ Public Class BurdanbiSend
             .NullValueHandling = NullValueHandling.Ignore
      })
 
-        Dim sonuc As ResultBurdanbi = Await Executex(api, json)
-
-
-
-        Return sonuc
+        Return Await Execute(api, json)
 
     End Function
 
@@ -49,11 +45,7 @@ Public Class BurdanbiSend
             .NullValueHandling = NullValueHandling.Ignore
      })
 
-        Dim sonuc As ResultBurdanbi = Await Executex(api, json)
-
-
-
-        Return sonuc
+        Return Await Execute(api, json)
 
     End Function
 
@@ -62,7 +54,7 @@ Public Class BurdanbiSend
     ''' result, then posts to the path url on the signed-in API host. Any exception becomes a failed
     ''' result, so callers only need to check Status.
     ''' </summary>
-    Private Shared Async Function Executex(url As String, jsonText As String) As Task(Of ResultBurdanbi)
+    Private Shared Async Function Execute(url As String, jsonText As String) As Task(Of ResultBurdanbi)
         Dim resultmsg As String
         Try
             ' Init is awaited first, so the IsError, Login and token checks below see the state
@@ -227,9 +219,9 @@ Public Class OrdersBurdanbi
     Public Siparisler As List(Of BurdanbiOrderInfo)
 
     ''' <summary>
-    ''' Uses the same gates as Executex but logs and returns False instead. The status code is not
-    ''' checked, so any body is parsed. A JSON null body sets Siparisler to Nothing and still
-    ''' returns True.
+    ''' Uses the same gates as BurdanbiSend.Execute but logs and returns False instead. The status
+    ''' code is not checked, so any body is parsed. A JSON null body sets Siparisler to Nothing and
+    ''' still returns True.
     ''' </summary>
     Public Async Function GetOrders() As Task(Of Boolean)
         Dim resultx As String
