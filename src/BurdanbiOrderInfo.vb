@@ -91,7 +91,7 @@ Public Class BurdanbiOrderInfo
     ''' Returns True only after the response body has been read and deserialised into Products;
     ''' every other path logs and returns False.
     ''' </summary>
-    Public Async Function [GetRows]() As Task(Of Boolean)
+    Public Async Function GetRows() As Task(Of Boolean)
         Dim json As String = Nothing
         Try
             ' Initialisation is awaited first so that IsError and Login reflect the current
@@ -99,7 +99,7 @@ Public Class BurdanbiOrderInfo
             Await BiLogin.GetInstance.Init()
             If IsEmpty(BiLogin.GetInstance.IsError) Then
                 If Not IsNothing(BiLogin.GetInstance.Login) Then
-                    If NotEmpty(BiLogin.getInstance.Login.token) Then
+                    If NotEmpty(BiLogin.GetInstance.Login.token) Then
                         ' The filter carries only this order's orderId. It is serialised to JSON
                         ' and appended directly to the query string.
                         Dim f = New GetOrder(Me.orderId)
@@ -113,10 +113,8 @@ Public Class BurdanbiOrderInfo
                         Using client = New HttpClient(handler)
                             client.DefaultRequestHeaders.Accept.Add(New MediaTypeWithQualityHeaderValue("text/plain"))
                             client.DefaultRequestHeaders.Add("User-Agent", "pcpos")
-                            ' The array holds a single element, so the header value is the token
-                            ' itself with no separator.
-                            client.DefaultRequestHeaders.Add("Cookie", String.Join(";", New String() {BiLogin.getInstance.Login.token}))
-                            Dim response As HttpResponseMessage = Await client.GetAsync("https://" & BiLogin.getInstance.Login.api & "/api/siparis/urunler?filters=" & Filter)
+                            client.DefaultRequestHeaders.Add("Cookie", BiLogin.GetInstance.Login.token)
+                            Dim response As HttpResponseMessage = Await client.GetAsync("https://" & BiLogin.GetInstance.Login.api & "/api/siparis/urunler?filters=" & Filter)
                             json = Await response.Content.ReadAsStringAsync()
                             ' The body is parsed without first checking the HTTP status, so an
                             ' error body that is not a JSON array throws and lands in the Catch.

@@ -92,9 +92,8 @@ Public Class BurdanbiSend
 
                 client.DefaultRequestHeaders.Accept.Add(New System.Net.Http.Headers.MediaTypeWithQualityHeaderValue("text/plain"))
                 client.DefaultRequestHeaders.Add("User-Agent", "pcpos")
-                ' String.Join with one string returns it unchanged, so the token is the whole
-                ' Cookie header value.
-                client.DefaultRequestHeaders.Add("Cookie", String.Join(";", BiLogin.GetInstance.Login.token))
+                ' The token is the whole Cookie header value.
+                client.DefaultRequestHeaders.Add("Cookie", BiLogin.GetInstance.Login.token)
 
                 response = Await client.PostAsync(url, send)
 
@@ -254,7 +253,7 @@ Public Class OrdersBurdanbi
 
                 client.DefaultRequestHeaders.Accept.Add(New System.Net.Http.Headers.MediaTypeWithQualityHeaderValue("text/plain"))
                 client.DefaultRequestHeaders.Add("User-Agent", "pcpos")
-                client.DefaultRequestHeaders.Add("Cookie", String.Join(";", BiLogin.GetInstance.Login.token))
+                client.DefaultRequestHeaders.Add("Cookie", BiLogin.GetInstance.Login.token)
 
                 ' The literal filters={} query is sent with every request.
                 Dim api As String = "https://" & BiLogin.GetInstance.Login.api & "/api/pos/bekleyen?filters={}"

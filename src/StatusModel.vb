@@ -141,9 +141,7 @@ Public Class BurdanbiStatus
 
                             client.DefaultRequestHeaders.Accept.Add(New MediaTypeWithQualityHeaderValue("text/plain"))
                             client.DefaultRequestHeaders.Add("User-Agent", "pcpos")
-                            ' Joining a one-element array yields the token itself as the whole
-                            ' Cookie value.
-                            client.DefaultRequestHeaders.Add("Cookie", String.Join(";", New String() {BiLogin.GetInstance.Login.token}))
+                            client.DefaultRequestHeaders.Add("Cookie", BiLogin.GetInstance.Login.token)
 
                             Dim response As HttpResponseMessage = Await client.PostAsync(url, data)
 
@@ -203,7 +201,7 @@ Public Class BurdanbiStatus
 
                             client.DefaultRequestHeaders.Accept.Add(New MediaTypeWithQualityHeaderValue("text/plain"))
                             client.DefaultRequestHeaders.Add("User-Agent", "pcpos")
-                            client.DefaultRequestHeaders.Add("Cookie", String.Join(";", New String() {BiLogin.GetInstance.Login.token}))
+                            client.DefaultRequestHeaders.Add("Cookie", BiLogin.GetInstance.Login.token)
 
                             Dim response As HttpResponseMessage = Await client.PostAsync("https://" & BiLogin.GetInstance.Login.api & "/api/pos/yogunluk", data)
 
