@@ -223,7 +223,7 @@ Public Class OrdersBurdanbi
     ''' still returns True.
     ''' </summary>
     Public Async Function GetOrders() As Task(Of Boolean)
-        Dim resultx As String
+        Dim result As String
         Try
             Await BiLogin.GetInstance.Init()
 
@@ -259,11 +259,11 @@ Public Class OrdersBurdanbi
                 Dim api As String = "https://" & BiLogin.GetInstance.Login.api & "/api/pos/bekleyen?filters={}"
 
                 response = Await client.GetAsync(api)
-                resultx = Await response.Content.ReadAsStringAsync()
+                result = Await response.Content.ReadAsStringAsync()
 
                 ' Siparisler is replaced only when parsing succeeds. On an exception it keeps its
                 ' previous value.
-                Siparisler = JsonConvert.DeserializeObject(Of List(Of BurdanbiOrderInfo))(resultx)
+                Siparisler = JsonConvert.DeserializeObject(Of List(Of BurdanbiOrderInfo))(result)
 
             End Using
 
@@ -271,7 +271,7 @@ Public Class OrdersBurdanbi
 
         Catch ex As Exception
             ' Logs whatever body was read before the exception, along with the exception message.
-            LogFile.GetInstance.Log("OrdersBurdanbi : " & If(Not IsNothing(resultx), resultx, ""), ex.Message)
+            LogFile.GetInstance.Log("OrdersBurdanbi : " & If(Not IsNothing(result), result, ""), ex.Message)
         End Try
         Return False
     End Function

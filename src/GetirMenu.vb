@@ -27,8 +27,7 @@ Public Class GetirMenu
                             Dim response As HttpResponseMessage = Await client.GetAsync(GetirPath.GetGetirPath() & "/restaurants/menu")
                             s = Await response.Content.ReadAsStringAsync()
                             If response.StatusCode = Net.HttpStatusCode.OK Then
-                                Dim root As Root = JsonConvert.DeserializeObject(Of Root)(s)
-                                Return root
+                                Return JsonConvert.DeserializeObject(Of Root)(s)
                             Else
                                 ' A non-OK status only logs the body and then falls through to the
                                 ' final Return Nothing.

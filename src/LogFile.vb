@@ -41,7 +41,7 @@ Public Class LogFile
             For i As Integer = 0 To .Errors.Count - 1
                 With .Errors(i)
                     msg.Append("Message: " & .Message & vbNewLine & _
-                               "LineNumber : " & CStr(.LineNumber) & vbNewLine & _
+                               "LineNumber : " & .LineNumber & vbNewLine & _
                                "Source     : " & .Source & vbNewLine & _
                                "Procedure  : " & .Procedure & vbNewLine)
                 End With
@@ -73,12 +73,12 @@ Public Class LogFile
         If Not IsNothing(ex.InnerException) Then
 
             msg.Append(vbNewLine)
-            msg.Append("InnerException: " & ex.InnerException.Message.ToString())
+            msg.Append("InnerException: " & ex.InnerException.Message)
 
             If Not IsNothing(ex.InnerException.InnerException) Then
 
                 msg.Append(vbNewLine)
-                msg.Append("InnerException.InnerException: " & ex.InnerException.InnerException.Message.ToString())
+                msg.Append("InnerException.InnerException: " & ex.InnerException.InnerException.Message)
 
             End If
 

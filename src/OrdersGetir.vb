@@ -48,13 +48,13 @@ Public Class OrdersGetir
                             httpClient.DefaultRequestHeaders.Accept.Add(New MediaTypeWithQualityHeaderValue("application/json"))
                             httpClient.DefaultRequestHeaders.Add("token", GetirLogin.GetInstance.Login.token)
 
-                            Dim ress As HttpResponseMessage = Await httpClient.PostAsync(GetirPath.GetGetirPath & "/food-orders/periodic/unapproved", content)
+                            Dim response As HttpResponseMessage = Await httpClient.PostAsync(GetirPath.GetGetirPath & "/food-orders/periodic/unapproved", content)
 
                             ' The body is read before the status check so an error response can be
                             ' logged too.
-                            data = Await ress.Content.ReadAsStringAsync()
+                            data = Await response.Content.ReadAsStringAsync()
 
-                            If ress.StatusCode = HttpStatusCode.OK Then
+                            If response.StatusCode = HttpStatusCode.OK Then
 
                                 ' Json.NET returns Nothing for a literal null body, so Siparisler
                                 ' can be Nothing even on OK.
